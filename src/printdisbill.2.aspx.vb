@@ -1099,6 +1099,7 @@ Partial Class IP_PrintDisbill
                     sDetails = sDetails.Replace("[Item Split]", SplitsDetails.ToString)
                 End If
             End If
+            sDetails = sDetails.Replace("[Item Split]", "")
 
             If stgtaxsplit Then
                 If Not IsNothing(tblTax) Then

@@ -73,6 +73,7 @@ Try
                 objGenFunction.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name() & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl(), ex, "", "")
         End Try
     End Sub
+
     ''' <summary>
     ''' Fills the PrintDetailedDisbillhtml.htm template with every detail line of bill slno, only the
     ''' top-up lines when Topup is "Y", and returns it as an inline PDF. All exceptions are logged

@@ -142,7 +142,7 @@ Try
                             Case "Net Amount"
                                 cell = FormatNumber(Val(dr_row("Net") & ""), decimalcount)
                             Case "Tax%"
-                                cell = dr_row("Taxper") & "%"
+                                cell = IIf(IsDBNull(dr_row("Taxper")), "", dr_row("Taxper") & "%")
                             Case "Tax Amount"
                                 cell = FormatNumber(Val(dr_row("Tottax") & ""), decimalcount)
                             Case "Net Amount With Tax"

@@ -79,6 +79,7 @@ Public Class BillTests
         Assert.Contains("Ambulance Service", topup.Text)
         Assert.DoesNotContain("Room Rent", topup.Text)
         Assert.Matches("Net Amount With Tax +560\.00", topup.Text)
+        Assert.Matches("Consultation Ortho +1 +1,500\.00 +1,500\.00 +0\.00 +1,500\.00 +0\.00 +1,500\.00", host.Api("mode=D", "2", "IP002").Text)
     End Sub
 
     <Fact>

@@ -869,16 +869,16 @@ Partial Class IP_PrintDisbill
                                     Case "Gross Normal"
                                         sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Val(dr_row("GROSS")), -1) + "</td>")
                                     Case "Discount"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(dr_row("DSN_DISCOUNT")), -1) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(dr_row("DSN_DISCOUNT")), 0, dr_row("DSN_DISCOUNT"))), -1) + "</td>")
                                     Case "Net Amount"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(dr_row("NET")), -1) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(dr_row("NET")), 0, dr_row("NET"))), -1) + "</td>")
                                     Case "Tax Amount"
                                         If inctaxFlag = "Y" Then
-                                            sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(dr_row("Tottax")), -1) + "</td>")
+                                            sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(dr_row("Tottax")), 0, dr_row("Tottax"))), -1) + "</td>")
                                         End If
                                     Case "Net Amount With Tax"
                                         If inctaxFlag = "Y" Then
-                                            totalTaxData = FormatNumber(Convert.ToDouble(dr_row("NET")) + Convert.ToDouble(dr_row("Tottax")), decimalcount)
+                                            totalTaxData = FormatNumber(Convert.ToDouble(IIf(IsDBNull(dr_row("NET")), 0, dr_row("NET"))) + Convert.ToDouble(IIf(IsDBNull(dr_row("Tottax")), 0, dr_row("Tottax"))), decimalcount)
                                             sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(totalTaxData, decimalcount) + "</td>")
                                         End If
                                 End Select

@@ -40,6 +40,11 @@ Public Class BillTests
         Assert.Equal("2", host.Sql("SELECT SummPrintCopy FROM DISCHARGE WHERE DM_SLNO = 1"))
         host.Sql("INSERT INTO USERMENU VALUES ('H01', 'U01', 'ALLOW_ORIGINAL_DISCHARGE_PRINT')")
         Assert.DoesNotContain("Duplicate Bill", Summary("1").Text)
+
+        host.Sql("UPDATE DISCHARGELINE SET Dsn_Discount = NULL, Net = NULL, Cgst = NULL WHERE DSC_DESC = 'Consultation Ortho'")
+        Dim nulls As Reply = Summary("2")
+        host.Sql("UPDATE DISCHARGELINE SET Dsn_Discount = 0, Net = 1500, Cgst = 0 WHERE DSC_DESC = 'Consultation Ortho'")
+        Assert.Matches("1 +Doctor Fees +1,500\.00 +0\.00 +0\.00 +0\.00 +0\.00", nulls.Text)
     End Sub
 
     <Fact>

@@ -1029,7 +1029,7 @@ Partial Class IP_PrintDisbill
                                         countbill = countbill + 1
                                     Case "BillDate"
                                         If IsDBNull(payInfo.Rows(i)("Bmd_Date")) Then
-
+                                            SplitsDetails.AppendLine("<td style='" + pField.ItemStyle + splitTable.ItemDefaultCellStyle + "'></td>")
                                         Else
                                             Dim servicedate As DateTime = payInfo.Rows(i)("Bmd_Date")
                                             SplitsDetails.AppendLine("<td style='" + pField.ItemStyle + splitTable.ItemDefaultCellStyle + "'>" + servicedate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "</td>")

@@ -10,7 +10,7 @@ Partial Public Class IP_PrintDisbill
     Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
 
     Dim _genFun As New GenFunction
-    Public Shared decimalcount As Integer
+    Public decimalcount As Integer
 
     Public Sub New()
     End Sub

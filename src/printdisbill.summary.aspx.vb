@@ -20,7 +20,6 @@ Partial Class IP_PrintDisbill
         Dim dt As DataTable
         Dim sDetails As String = ""
         Dim hospitalBLL As HospitalBLL
-        Dim hcode As New HospitalDto()
         hospitalBLL = New HospitalBLL()
         criteria = New Criteria()
         Dim regBll As RegistrationBLL
@@ -47,7 +46,7 @@ Partial Class IP_PrintDisbill
         Dim objtablist As New PrintTableList()
         objprinttable = New PrintTable()
 
-        Dim splittotal As Double = 0.0
+        Dim labRefundNet As Double = 0.0
         Dim Discountamount As Double
         Dim labGrossAmount As Double = 0.0
         Discountamount = 0.0
@@ -111,14 +110,14 @@ Partial Class IP_PrintDisbill
             inctaxFlag = ""
 
             Dim helthDt As New DataTable
-            Dim gstsplittable As New DataTable  'discharge billing
+            Dim pharmacyTable As New DataTable  'discharge billing
             Dim tblParam As New DataTable
             Dim labRefundTable As New DataTable
             Dim hospitalInfo As New HospitalDto()
-            hcode = hospitalBLL.Retrieve(criteria).ElementAtOrDefault(0)
+            hospitalInfo = hospitalBLL.Retrieve(criteria).ElementAtOrDefault(0)
             ' decimalcount, the hospital's decimal places, drives most FormatNumber calls below.
             ' For example, 2 turns 1234.5 into "1,234.50" under the current culture's grouping.
-            decimalcount = Convert.ToInt32(Convert.ToDecimal(hcode.HospitalDecimal))
+            decimalcount = Convert.ToInt32(Convert.ToDecimal(hospitalInfo.HospitalDecimal))
 
             Dim GstApp As DataTable = New DataTable
             GstApp = hospitalBLL.GetTaxSettings(Session("HoCode"))
@@ -137,14 +136,14 @@ Partial Class IP_PrintDisbill
                 groupbyType = "C"
             End If
 
-            gstsplittable = IPDisBLL.PharmacyDataForSummaryPrint(slno, groupbyType)
+            pharmacyTable = IPDisBLL.PharmacyDataForSummaryPrint(slno, groupbyType)
             ' The lab refund totals are subtracted later: Netamt from net and net-with-tax,
             ' Discount from the discount line. Amount is shown as [OtherReturn]. Example: net
             ' 10000 with a refund net of 500 prints [TotalAmount] 9500.
             labRefundTable = IPDisBLL.LabGrossRefundForDetailPrint(slno, dTabledis.Rows(0)("IP_NO"))
 
             If labRefundTable.Rows.Count > 0 Then
-                splittotal = Convert.ToDecimal(IIf(IsDBNull(labRefundTable.Rows(0)("Netamt")), 0, labRefundTable.Rows(0)("Netamt").ToString()))
+                labRefundNet = Convert.ToDecimal(IIf(IsDBNull(labRefundTable.Rows(0)("Netamt")), 0, labRefundTable.Rows(0)("Netamt").ToString()))
                 Discountamount = Convert.ToDecimal(IIf(IsDBNull(labRefundTable.Rows(0)("Discount")), 0, labRefundTable.Rows(0)("Discount").ToString()))
                 labGrossAmount = Convert.ToDecimal(IIf(IsDBNull(labRefundTable.Rows(0)("Amount")), 0, labRefundTable.Rows(0)("Amount").ToString()))
             End If
@@ -493,28 +492,28 @@ Partial Class IP_PrintDisbill
                 crnumberFormat = Val(helthDt.Rows(0)("IPN_CRDECROUND") & "")
             End If
 
-            Dim currancycode As String
-            Dim intTotalGrossAmount As Double
+            Dim pcCode As String
+            Dim totalGrossAmount As Double
             Dim discount As Double
             Dim nettotal As Double
             Dim PharmReturn As Double
             Dim advance As Double
-            Dim PtPayableCopy As Double
+            Dim advanceSettled As Double
             Dim rowAdvance As Double
             Dim copayment As Double
             Dim noninsuredAmt As Double
             Dim ptpayable As Double
             Dim claimAmt As Double
             Dim taxamount As Double
-            Dim dissalestaxch As Double
-            Dim dissalestaxcr As Double
+            Dim sgstAmount As Double
+            Dim cgstAmount As Double
             Dim Cessch As Double
 
-            currancycode = ""
+            pcCode = ""
 
             For i As Integer = 0 To dTabledis.Rows.Count - 1
                 ' A null Pc_Code becomes "0" and is treated as a non-pharmacy row.
-                currancycode = IIf(IsDBNull(dTabledis.Rows(i)("Pc_Code")), 0, dTabledis.Rows(i)("Pc_Code").ToString)
+                pcCode = IIf(IsDBNull(dTabledis.Rows(i)("Pc_Code")), 0, dTabledis.Rows(i)("Pc_Code").ToString)
 
                 ' Only a pharmacy row (Pc_Code equal to the IP parameter pharmacy code) on an
                 ' unsplit bill takes its totals from the grouped pharmacy summary rather than from
@@ -522,15 +521,15 @@ Partial Class IP_PrintDisbill
                 ' discharge result holds one pharmacy row. With SplitBill "Y", the pharmacy row is
                 ' summed from its own Gross, Dsn_Discount and Net columns, and PharmReturn is
                 ' summed later in the split section instead.
-                If currancycode = phcode And SplitBill = "N" Then
-                    For row As Integer = 0 To gstsplittable.Rows.Count - 1
-                        intTotalGrossAmount = intTotalGrossAmount + Convert.ToDecimal(IIf(IsDBNull(gstsplittable.Rows(row)("Gross")), 0, gstsplittable.Rows(row)("Gross").ToString))
-                        discount = discount + Convert.ToDecimal(IIf(IsDBNull(gstsplittable.Rows(row)("Discount")), 0, gstsplittable.Rows(row)("Discount").ToString))
-                        nettotal = nettotal + Convert.ToDecimal(IIf(IsDBNull(gstsplittable.Rows(row)("Net")), 0, gstsplittable.Rows(row)("Net").ToString))
-                        PharmReturn = PharmReturn + Convert.ToDecimal(IIf(IsDBNull(gstsplittable.Rows(row)("Ret")), 0, gstsplittable.Rows(row)("Ret").ToString))
+                If pcCode = phcode And SplitBill = "N" Then
+                    For row As Integer = 0 To pharmacyTable.Rows.Count - 1
+                        totalGrossAmount = totalGrossAmount + Convert.ToDecimal(IIf(IsDBNull(pharmacyTable.Rows(row)("Gross")), 0, pharmacyTable.Rows(row)("Gross").ToString))
+                        discount = discount + Convert.ToDecimal(IIf(IsDBNull(pharmacyTable.Rows(row)("Discount")), 0, pharmacyTable.Rows(row)("Discount").ToString))
+                        nettotal = nettotal + Convert.ToDecimal(IIf(IsDBNull(pharmacyTable.Rows(row)("Net")), 0, pharmacyTable.Rows(row)("Net").ToString))
+                        PharmReturn = PharmReturn + Convert.ToDecimal(IIf(IsDBNull(pharmacyTable.Rows(row)("Ret")), 0, pharmacyTable.Rows(row)("Ret").ToString))
                     Next
                 Else
-                    intTotalGrossAmount = intTotalGrossAmount + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(i)("Gross")), 0, dTabledis.Rows(i)("Gross").ToString))
+                    totalGrossAmount = totalGrossAmount + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(i)("Gross")), 0, dTabledis.Rows(i)("Gross").ToString))
                     discount = discount + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(i)("Dsn_Discount")), 0, dTabledis.Rows(i)("Dsn_Discount").ToString))
                     nettotal = nettotal + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(i)("Net")), 0, dTabledis.Rows(i)("Net").ToString))
                 End If
@@ -546,10 +545,10 @@ Partial Class IP_PrintDisbill
                 claimAmt = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("Dmn_Credit")), 0, dTabledis.Rows(0)("Dmn_Credit").ToString))
                 'discharge bill dept
                 taxamount = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("Salestaxch")), 0, dTabledis.Rows(0)("Salestaxch").ToString)) + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("Salestaxcr")), 0, dTabledis.Rows(0)("Salestaxcr").ToString))
-                dissalestaxch = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT1CH")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT1CH").ToString)) + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT1CR")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT1CR").ToString))
-                dissalestaxcr = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT2CH")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT2CH").ToString)) + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT2CR")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT2CR").ToString))
+                sgstAmount = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT1CH")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT1CH").ToString)) + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT1CR")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT1CR").ToString))
+                cgstAmount = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT2CH")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT2CH").ToString)) + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("DMN_TAXSPLIT2CR")), 0, dTabledis.Rows(0)("DMN_TAXSPLIT2CR").ToString))
                 ' This is recomputed on each pass, so it ends as total tax plus the full net.
-                ' Example: net 10000 and tax 500 give 10500, from which splittotal is taken when
+                ' Example: net 10000 and tax 500 give 10500, from which labRefundNet is taken when
                 ' printing.
                 customertotamt = taxamount + nettotal
                 Cessch = Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("Cessch")), 0, dTabledis.Rows(0)("Cessch").ToString)) + Convert.ToDecimal(IIf(IsDBNull(dTabledis.Rows(0)("Cesscr")), 0, dTabledis.Rows(0)("Cesscr").ToString))
@@ -562,31 +561,31 @@ Partial Class IP_PrintDisbill
                 ' full advance. The value is reassigned on each row, so the last row decides it.
                 If dTabledis.Rows(0)("dmc_cacr").ToString = "Credit" And dTabledis.Rows(0)("DMC_MULTICREDITDISBILL").ToString = "A" And dTabledis.Rows(0)("DMC_SENDFORAPPROVAL").ToString = "N" And rowAdvance > 0 Then
                     If ptpayable < 0 Then
-                        PtPayableCopy = rowAdvance + ptpayable
+                        advanceSettled = rowAdvance + ptpayable
                     Else
-                        PtPayableCopy = advance
+                        advanceSettled = advance
                     End If
                 Else
                     ' FormatNumber returns a string, which is converted back to the Double 0 here.
-                    PtPayableCopy = FormatNumber(0, decimalcount)
+                    advanceSettled = FormatNumber(0, decimalcount)
                 End If
             Next
 
             'discharge bill dept
-            sDetails = sDetails.Replace("[grosstot]", FormatNumber(intTotalGrossAmount, decimalcount))
+            sDetails = sDetails.Replace("[grosstot]", FormatNumber(totalGrossAmount, decimalcount))
             ' Example: discount 800 minus a lab refund discount of 100 prints 700.
             sDetails = sDetails.Replace("[discount]", FormatNumber(discount - Discountamount, decimalcount))
-            sDetails = sDetails.Replace("[TotalAmount]", FormatNumber(nettotal - splittotal, decimalcount))
+            sDetails = sDetails.Replace("[TotalAmount]", FormatNumber(nettotal - labRefundNet, decimalcount))
             sDetails = sDetails.Replace("[copay]", FormatNumber(copayment, decimalcount))
             sDetails = sDetails.Replace("[taxamount]", FormatNumber(taxamount, decimalcount))
             sDetails = sDetails.Replace("[CESS]", FormatNumber(Cessch, decimalcount))
-            sDetails = sDetails.Replace("[netamountwithtax]", FormatNumber(customertotamt - splittotal, decimalcount))
+            sDetails = sDetails.Replace("[netamountwithtax]", FormatNumber(customertotamt - labRefundNet, decimalcount))
 
             ' [CGST] takes the TAXSPLIT2 sum (charge plus credit) and [SGST] takes the TAXSPLIT1
             ' sum.
             If sDetails.Contains("[CGST]") Then
-                sDetails = sDetails.Replace("[CGST]", FormatNumber(dissalestaxcr, decimalcount))
-                sDetails = sDetails.Replace("[SGST]", FormatNumber(dissalestaxch, decimalcount))
+                sDetails = sDetails.Replace("[CGST]", FormatNumber(cgstAmount, decimalcount))
+                sDetails = sDetails.Replace("[SGST]", FormatNumber(sgstAmount, decimalcount))
             End If
 
             Dim mprint As String
@@ -619,7 +618,7 @@ Partial Class IP_PrintDisbill
             ' payable.
             If SplitBill = "N" Then
                 sDetails = sDetails.Replace("[advance]", FormatNumber(advance, decimalcount))
-                sDetails = sDetails.Replace("[advancesettled]", FormatNumber(PtPayableCopy, decimalcount))
+                sDetails = sDetails.Replace("[advancesettled]", FormatNumber(advanceSettled, decimalcount))
                 ' [ptpay] is always positive; the caption below tells the reader whether it is
                 ' payable or a refund. [ptpayorg] keeps the sign.
                 sDetails = sDetails.Replace("[ptpay]", FormatNumber(Abs(ptpayable), decimalcount))
@@ -720,8 +719,8 @@ Partial Class IP_PrintDisbill
                 sDetails = sDetails.Replace("[ptpayTotalOrg]", FormatNumber(Math.Round(ptpayable - dsodisrcpt, numberFormat, MidpointRounding.ToEven), decimalcount))
                 sDetails = sDetails.Replace("[ptpayTotalinwords]", _genFun.NumberToWords(PTPAYOnly, decimalcount, currencyvalue, NumbertoWord))
                 sDetails = sDetails.Replace("[ptpayTotalinProper]", StrConv(_genFun.NumberToWords(PTPAYOnly, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
-                sDetails = sDetails.Replace("[Netamtinwords]", StrConv(_genFun.NumberToWords(nettotal - splittotal, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
-                sDetails = sDetails.Replace("[Netamttaxinwords]", StrConv(_genFun.NumberToWords(customertotamt - splittotal, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
+                sDetails = sDetails.Replace("[Netamtinwords]", StrConv(_genFun.NumberToWords(nettotal - labRefundNet, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
+                sDetails = sDetails.Replace("[Netamttaxinwords]", StrConv(_genFun.NumberToWords(customertotamt - labRefundNet, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
                 sDetails = sDetails.Replace("[PharmReturn]", FormatNumber(PharmReturn, decimalcount))
             Else
                 sDetails = sDetails.Replace("[PharmReturn]", FormatNumber(0, decimalcount))
@@ -775,9 +774,9 @@ Partial Class IP_PrintDisbill
                 totalTaxData = 0
                 grosstotal = 0
                 taxAmount2 = 0
-                currancycode = dr_row("Pc_Code") & ""
-                If currancycode = phcode Then
-                    For row1 As Integer = 0 To gstsplittable.Rows.Count - 1
+                pcCode = dr_row("Pc_Code") & ""
+                If pcCode = phcode Then
+                    For row1 As Integer = 0 To pharmacyTable.Rows.Count - 1
 
                         Countrol = Countrol + 1
 
@@ -791,30 +790,30 @@ Partial Class IP_PrintDisbill
                                     Case "Description"
                                         If DescUppFlag = True Then
                                             ' Only < and > are escaped in the description.
-                                            sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + gstsplittable.Rows(row1)("pcc_desc").ToString().Replace("<", "&lt;").Replace(">", "&gt;").ToUpper() + "</td>")
+                                            sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + pharmacyTable.Rows(row1)("pcc_desc").ToString().Replace("<", "&lt;").Replace(">", "&gt;").ToUpper() + "</td>")
                                         Else
-                                            sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + gstsplittable.Rows(row1)("pcc_desc").ToString().Replace("<", "&lt;").Replace(">", "&gt;") + "</td>")
+                                            sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + pharmacyTable.Rows(row1)("pcc_desc").ToString().Replace("<", "&lt;").Replace(">", "&gt;") + "</td>")
                                         End If
                                     Case "Cpt Code"
                                         sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'></td>")
                                     Case "Gross Amount"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("GROSS")), 0, gstsplittable.Rows(row1)("GROSS").ToString())), decimalcount) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("GROSS")), 0, pharmacyTable.Rows(row1)("GROSS").ToString())), decimalcount) + "</td>")
                                     Case "Gross Normal"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("GROSS")), 0, gstsplittable.Rows(row1)("GROSS").ToString())), decimalcount) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("GROSS")), 0, pharmacyTable.Rows(row1)("GROSS").ToString())), decimalcount) + "</td>")
                                     Case "Discount"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("DISCOUNT")), 0, gstsplittable.Rows(row1)("DISCOUNT").ToString())), decimalcount) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("DISCOUNT")), 0, pharmacyTable.Rows(row1)("DISCOUNT").ToString())), decimalcount) + "</td>")
                                     Case "Net Amount"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("NET")), 0, gstsplittable.Rows(row1)("NET").ToString())), decimalcount) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("NET")), 0, pharmacyTable.Rows(row1)("NET").ToString())), decimalcount) + "</td>")
                                     Case "Tax Amount"
                                         If inctaxFlag = "Y" Then
                                             ''pharmacy returns added
-                                            totalTaxamount = Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("Taxamt")), 0, gstsplittable.Rows(row1)("Taxamt"))) - Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("TAXRET")), 0, gstsplittable.Rows(row1)("TAXRET")))
+                                            totalTaxamount = Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("Taxamt")), 0, pharmacyTable.Rows(row1)("Taxamt"))) - Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("TAXRET")), 0, pharmacyTable.Rows(row1)("TAXRET")))
                                             sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(totalTaxamount, decimalcount) + "</td>")
                                         End If
                                     Case "Net Amount With Tax"
                                         If inctaxFlag = "Y" Then
                                             ' Example: NET 2000 - TAXRET 30 + Taxamt 180 = 2150.
-                                            totalTaxData = FormatNumber((Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("NET")), 0, gstsplittable.Rows(row1)("NET").ToString())) - Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("TAXRET")), 0, gstsplittable.Rows(row1)("TAXRET"))) + Convert.ToDouble(IIf(IsDBNull(gstsplittable.Rows(row1)("Taxamt")), 0, gstsplittable.Rows(row1)("Taxamt").ToString()))), decimalcount)
+                                            totalTaxData = FormatNumber((Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("NET")), 0, pharmacyTable.Rows(row1)("NET").ToString())) - Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("TAXRET")), 0, pharmacyTable.Rows(row1)("TAXRET"))) + Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("Taxamt")), 0, pharmacyTable.Rows(row1)("Taxamt").ToString()))), decimalcount)
 
                                             sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(totalTaxData, decimalcount) + "</td>")
                                         End If
@@ -902,10 +901,10 @@ Partial Class IP_PrintDisbill
                 Dim groupCodeBillType As String
                 Dim sBillType As String
                 Dim ptCopy As Double
-                For SR As Integer = 0 To gstsplittable.Rows.Count - 1
+                For SR As Integer = 0 To pharmacyTable.Rows.Count - 1
                     ' On a split bill the pharmacy returns are summed only here, for the Medicine
                     ' Return row.
-                    PharmReturn = PharmReturn + Convert.ToDecimal(IIf(IsDBNull(gstsplittable.Rows(SR)("Ret")), 0, gstsplittable.Rows(SR)("Ret").ToString()))
+                    PharmReturn = PharmReturn + Convert.ToDecimal(IIf(IsDBNull(pharmacyTable.Rows(SR)("Ret")), 0, pharmacyTable.Rows(SR)("Ret").ToString()))
                 Next
                 Dim payInfo As DataTable
                 payInfo = New DataTable
@@ -1189,15 +1188,15 @@ Partial Class IP_PrintDisbill
                 PTPAYOnly = Math.Round(Math.Abs(ptpayable - dsodisrcpt), numberFormat, MidpointRounding.ToEven)
 
                 sDetails = sDetails.Replace("[advance]", FormatNumber(advance, decimalcount))
-                sDetails = sDetails.Replace("[advancesettled]", FormatNumber(PtPayableCopy, decimalcount))
+                sDetails = sDetails.Replace("[advancesettled]", FormatNumber(advanceSettled, decimalcount))
                 sDetails = sDetails.Replace("[ptpay]", FormatNumber(Abs(ptpayable), decimalcount))
                 sDetails = sDetails.Replace("[ptpayorg]", FormatNumber(ptpayable, decimalcount))
                 sDetails = sDetails.Replace("[ptpayTotal]", FormatNumber(PTPAYOnly, decimalcount))
                 sDetails = sDetails.Replace("[ptpayTotalOrg]", FormatNumber(Math.Round(ptpayable - dsodisrcpt, numberFormat, MidpointRounding.ToEven), decimalcount))
                 sDetails = sDetails.Replace("[ptpayTotalinwords]", _genFun.NumberToWords(PTPAYOnly, decimalcount, currencyvalue, NumbertoWord))
                 sDetails = sDetails.Replace("[ptpayTotalinProper]", StrConv(_genFun.NumberToWords(PTPAYOnly, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
-                sDetails = sDetails.Replace("[Netamtinwords]", StrConv(_genFun.NumberToWords(nettotal - splittotal, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
-                sDetails = sDetails.Replace("[Netamttaxinwords]", StrConv(_genFun.NumberToWords(customertotamt - splittotal, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
+                sDetails = sDetails.Replace("[Netamtinwords]", StrConv(_genFun.NumberToWords(nettotal - labRefundNet, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
+                sDetails = sDetails.Replace("[Netamttaxinwords]", StrConv(_genFun.NumberToWords(customertotamt - labRefundNet, decimalcount, currencyvalue, NumbertoWord), vbProperCase))
             End If
             ' Unlike the other dates this uses the current culture, so "/" becomes that culture's
             ' date separator.

@@ -81,7 +81,7 @@ Try
     ''' </summary>
     Private Sub PrintDetailedDisbill(ByVal slno As String, ByVal ipno As String, ByVal Topup As String)
         Dim sDetails As String
-        Dim New_Dsodet As System.IO.StreamReader
+        Dim templateReader As System.IO.StreamReader
         Dim sIPDetails As New System.Text.StringBuilder()
         Dim currencyvalue As String = ""
         Dim NumbertoWord As String = ""
@@ -92,9 +92,9 @@ Try
                 NumbertoWord = dt.Rows(0)("COINNOTATION") & ""
             End If
             Dim myFile As New System.IO.FileInfo(Server.MapPath("~") & "\Html\PrintDetailedDisbillhtml.htm")
-            New_Dsodet = myFile.OpenText()
-            sDetails = Server.HtmlDecode(New_Dsodet.ReadToEnd())
-            New_Dsodet.Close()
+            templateReader = myFile.OpenText()
+            sDetails = Server.HtmlDecode(templateReader.ReadToEnd())
+            templateReader.Close()
             _genFun.HospitalInformation(sDetails, "")
 
             Dim IPDisBLL As New IpDischargeBillBLL()

@@ -31,7 +31,7 @@ Partial Class IP_PrintDisbill
         Dim crnumberFormat As Integer
         Dim customertotamt As Double
         Dim numberFormat As Integer
-        Dim Countrol As Integer = 0
+        Dim countitem As Integer = 0
         customertotamt = 0.0
         Dim roomBLL As RoomAllotmentBLL = New RoomAllotmentBLL()
         age = ""
@@ -39,7 +39,7 @@ Partial Class IP_PrintDisbill
         regBll = New RegistrationBLL()
         sIPDetails.Append("")
 
-        Dim New_Dsodet As StreamReader
+        Dim templateReader As StreamReader
         Dim objprinttable As PrintTable
 
         ''Read the Table
@@ -67,11 +67,11 @@ Partial Class IP_PrintDisbill
             'Detail print changes
             Dim strPath As String = Server.MapPath("~") & "\Html\"
             Dim myFile As New FileInfo(strPath & "PrintDisbillhtml.htm")
-            New_Dsodet = myFile.OpenText()
+            templateReader = myFile.OpenText()
             ' The template is HTML-decoded before any placeholder is replaced, so encoded entities
             ' in the file become literal characters first.
-            sDetails = Server.HtmlDecode(New_Dsodet.ReadToEnd())
-            New_Dsodet.Close()
+            sDetails = Server.HtmlDecode(templateReader.ReadToEnd())
+            templateReader.Close()
 
             _genFun.HospitalInformation(sDetails, "")
 
@@ -109,7 +109,7 @@ Partial Class IP_PrintDisbill
             Dim inctaxFlag As String
             inctaxFlag = ""
 
-            Dim helthDt As New DataTable
+            Dim ipParamDt As New DataTable
             Dim pharmacyTable As New DataTable  'discharge billing
             Dim tblParam As New DataTable
             Dim labRefundTable As New DataTable
@@ -482,14 +482,14 @@ Partial Class IP_PrintDisbill
 
             Dim phcode As String
             Dim ObjAppBLL As ApproximateBLL = New ApproximateBLL()
-            helthDt = ObjAppBLL.GetIPParamDetails(Session("HoCode"))
+            ipParamDt = ObjAppBLL.GetIPParamDetails(Session("HoCode"))
 
             ' phcode marks the pharmacy charge rows. numberFormat sets the rounding digits for the
             ' payable and claim amounts. Without a parameter row both stay at their defaults.
-            If helthDt.Rows.Count > 0 Then
-                phcode = If(IsDBNull(helthDt.Rows(0)("Ipc_Phcode")), "", helthDt.Rows(0)("Ipc_Phcode").ToString)
-                numberFormat = Val(helthDt.Rows(0)("IPN_NETDECROUND") & "")
-                crnumberFormat = Val(helthDt.Rows(0)("IPN_CRDECROUND") & "")
+            If ipParamDt.Rows.Count > 0 Then
+                phcode = If(IsDBNull(ipParamDt.Rows(0)("Ipc_Phcode")), "", ipParamDt.Rows(0)("Ipc_Phcode").ToString)
+                numberFormat = Val(ipParamDt.Rows(0)("IPN_NETDECROUND") & "")
+                crnumberFormat = Val(ipParamDt.Rows(0)("IPN_CRDECROUND") & "")
             End If
 
             Dim pcCode As String
@@ -766,9 +766,9 @@ Partial Class IP_PrintDisbill
             Dim grosstotal As Double
             Dim taxAmount2 As Double
             Dim totalTaxamount As Double
-            Dim experdata As Double
+            Dim headGross As Double
 
-            ' Pharmacy rows expand into one line per group from the pharmacy summary. Countrol
+            ' Pharmacy rows expand into one line per group from the pharmacy summary. countitem
             ' numbers both kinds of line in one sequence.
             For Each dr_row As DataRow In dTabledis.Select()
                 totalTaxData = 0
@@ -778,7 +778,7 @@ Partial Class IP_PrintDisbill
                 If pcCode = phcode Then
                     For row1 As Integer = 0 To pharmacyTable.Rows.Count - 1
 
-                        Countrol = Countrol + 1
+                        countitem = countitem + 1
 
                         sIPDetails.AppendLine("<tr style='" + objprinttable.ItemRowStyle + "' >")
 
@@ -786,7 +786,7 @@ Partial Class IP_PrintDisbill
                             If rcPrintField.Visible = True Then
                                 Select Case rcPrintField.Id
                                     Case "Sl#"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" & Countrol & "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" & countitem & "</td>")
                                     Case "Description"
                                         If DescUppFlag = True Then
                                             ' Only < and > are escaped in the description.
@@ -834,16 +834,16 @@ Partial Class IP_PrintDisbill
                     ' row's own values. Example: two 'H1' rows with gross 300 and 200 print one
                     ' line with Gross Amount 500 and Gross Normal 300. A row with no hd_CODE
                     ' always prints, using its own GROSS.
-                    experdata = Val(dr_row("GROSS") & "")
+                    headGross = Val(dr_row("GROSS") & "")
 
                     If Not IsDBNull(dr_row("hd_CODE")) Then
-                        experdata = Val(dTabledis.Compute("sum(GROSS)", "hd_CODE='" & dr_row("hd_CODE") & "'") & "")
+                        headGross = Val(dTabledis.Compute("sum(GROSS)", "hd_CODE='" & dr_row("hd_CODE") & "'") & "")
                     End If
                     ' The group changes when the code differs from the last emitted one. A blank
                     ' code always starts a new line.
                     If groupCodehd <> dr_row("hd_CODE").ToString Or dr_row("hd_CODE").ToString = "" Then
 
-                        Countrol = Countrol + 1
+                        countitem = countitem + 1
 
                         sIPDetails.AppendLine("<tr style='" + objprinttable.ItemRowStyle + "' >")
 
@@ -851,7 +851,7 @@ Partial Class IP_PrintDisbill
                             If rcPrintField.Visible = True Then
                                 Select Case rcPrintField.Id
                                     Case "Sl#"
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" & Countrol & "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" & countitem & "</td>")
                                     Case "Description"
                                         If DescUppFlag = True Then
                                             sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + dr_row("hd_name").ToString().Replace("<", "&lt;").Replace(">", "&gt;").ToUpper() + "</td>")
@@ -864,7 +864,7 @@ Partial Class IP_PrintDisbill
                                         ' FormatNumber with -1 uses the regional default number of
                                         ' decimals, not the hospital's decimalcount, for these
                                         ' grouped rows.
-                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(experdata, -1) + "</td>")
+                                        sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(headGross, -1) + "</td>")
                                     Case "Gross Normal"
                                         sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(Val(dr_row("GROSS")), -1) + "</td>")
                                     Case "Discount"

@@ -12,9 +12,6 @@ Partial Public Class IP_PrintDisbill
     Dim _genFun As New GenFunction
     Public decimalcount As Integer
 
-    Public Sub New()
-    End Sub
-
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 Try
         decimalcount = 3

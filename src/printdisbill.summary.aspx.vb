@@ -33,11 +33,9 @@ Partial Class IP_PrintDisbill
         Dim numberFormat As Integer
         Dim countitem As Integer = 0
         customertotamt = 0.0
-        Dim roomBLL As RoomAllotmentBLL = New RoomAllotmentBLL()
         age = ""
         Dim panNumber As String = ""
         regBll = New RegistrationBLL()
-        sIPDetails.Append("")
 
         Dim templateReader As StreamReader
         Dim objprinttable As PrintTable
@@ -111,7 +109,6 @@ Partial Class IP_PrintDisbill
 
             Dim ipParamDt As New DataTable
             Dim pharmacyTable As New DataTable  'discharge billing
-            Dim tblParam As New DataTable
             Dim labRefundTable As New DataTable
             Dim hospitalInfo As New HospitalDto()
             hospitalInfo = hospitalBLL.Retrieve(criteria).ElementAtOrDefault(0)
@@ -566,8 +563,7 @@ Partial Class IP_PrintDisbill
                         advanceSettled = advance
                     End If
                 Else
-                    ' FormatNumber returns a string, which is converted back to the Double 0 here.
-                    advanceSettled = FormatNumber(0, decimalcount)
+                    advanceSettled = 0
                 End If
             Next
 
@@ -676,7 +672,6 @@ Partial Class IP_PrintDisbill
                         If rcptdiscategory.Rows.Count = 1 Then
                             sDetails = sDetails.Replace("[IPReceiptDiscCategory]", rcptdiscategory.Rows(0)("DCC_DESC").ToString())
                         Else
-                            rcptdicssum = ""
                             rcptdicssum = "<table style='width:100%;' class='clsdisccatTable'>"
                             For Each dr As DataRow In rcptdiscategory.Rows
                                 rcptdicssum += "<tr>"
@@ -763,8 +758,6 @@ Partial Class IP_PrintDisbill
             sIPDetails.AppendLine("     <tbody >")
 
             Dim totalTaxData As Double
-            Dim grosstotal As Double
-            Dim taxAmount2 As Double
             Dim totalTaxamount As Double
             Dim headGross As Double
 
@@ -772,8 +765,6 @@ Partial Class IP_PrintDisbill
             ' numbers both kinds of line in one sequence.
             For Each dr_row As DataRow In dTabledis.Select()
                 totalTaxData = 0
-                grosstotal = 0
-                taxAmount2 = 0
                 pcCode = dr_row("Pc_Code") & ""
                 If pcCode = phcode Then
                     For row1 As Integer = 0 To pharmacyTable.Rows.Count - 1
@@ -813,7 +804,7 @@ Partial Class IP_PrintDisbill
                                     Case "Net Amount With Tax"
                                         If inctaxFlag = "Y" Then
                                             ' Example: NET 2000 - TAXRET 30 + Taxamt 180 = 2150.
-                                            totalTaxData = FormatNumber((Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("NET")), 0, pharmacyTable.Rows(row1)("NET").ToString())) - Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("TAXRET")), 0, pharmacyTable.Rows(row1)("TAXRET"))) + Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("Taxamt")), 0, pharmacyTable.Rows(row1)("Taxamt").ToString()))), decimalcount)
+                                            totalTaxData = Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("NET")), 0, pharmacyTable.Rows(row1)("NET").ToString())) - Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("TAXRET")), 0, pharmacyTable.Rows(row1)("TAXRET"))) + Convert.ToDouble(IIf(IsDBNull(pharmacyTable.Rows(row1)("Taxamt")), 0, pharmacyTable.Rows(row1)("Taxamt").ToString()))
 
                                             sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(totalTaxData, decimalcount) + "</td>")
                                         End If
@@ -824,10 +815,6 @@ Partial Class IP_PrintDisbill
                         sIPDetails.AppendLine("</tr>")
                     Next
                 Else
-                    Dim expdata As DataTable
-
-                    expdata = New DataTable
-
                     ' Non-pharmacy rows are merged by hd_CODE. Only the first row of a consecutive
                     ' run with the same code emits a line, and Gross Amount shows the sum of GROSS
                     ' over every row in the table with that code. The other cells show the first
@@ -877,7 +864,7 @@ Partial Class IP_PrintDisbill
                                         End If
                                     Case "Net Amount With Tax"
                                         If inctaxFlag = "Y" Then
-                                            totalTaxData = FormatNumber(Convert.ToDouble(IIf(IsDBNull(dr_row("NET")), 0, dr_row("NET"))) + Convert.ToDouble(IIf(IsDBNull(dr_row("Tottax")), 0, dr_row("Tottax"))), decimalcount)
+                                            totalTaxData = Convert.ToDouble(IIf(IsDBNull(dr_row("NET")), 0, dr_row("NET"))) + Convert.ToDouble(IIf(IsDBNull(dr_row("Tottax")), 0, dr_row("Tottax")))
                                             sIPDetails.AppendLine("<td style='" + rcPrintField.ItemStyle + objprinttable.ItemDefaultCellStyle + "'>" + FormatNumber(totalTaxData, decimalcount) + "</td>")
                                         End If
                                 End Select
@@ -1215,7 +1202,6 @@ Partial Class IP_PrintDisbill
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" & filePath)
                 Response.Write(Converter.GeneratePdfDocument(True))
-                Dim errStr As String = Converter.ErrorString
                 ' On a converter error, both the error and the full bill HTML are logged. The
                 ' print count is still updated below.
                 If Converter.ErrorString <> "" Then

@@ -51,8 +51,7 @@ Try
 
         End If
 
-        Dim objGenFunction As New GenFunction()
-        objGenFunction.CheckSession()
+        _genFun.CheckSession()
 
         If Not IsPostBack Then
 
@@ -66,8 +65,7 @@ Try
         End If
 
         Catch ex As Exception
-                Dim objGenFunction As New GenFunction()
-                objGenFunction.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name() & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl(), ex, "", "")
+                _genFun.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name() & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl(), ex, "", "")
         End Try
     End Sub
 

@@ -1119,15 +1119,15 @@ Partial Class IP_PrintDisbill
                     sTaxDetails.AppendLine("     </thead>")
                     sTaxDetails.AppendLine("     <tbody>")
 
-                    Dim TxPy As New DataTable
-                    Dim Px As PharmacyStoreBLL
-                    Px = New PharmacyStoreBLL()
-                    TxPy = Px.GetTax("")
+                    Dim taxMaster As New DataTable
+                    Dim pharmacyStoreBLL As PharmacyStoreBLL
+                    pharmacyStoreBLL = New PharmacyStoreBLL()
+                    taxMaster = pharmacyStoreBLL.GetTax("")
                     Dim taxid As String
                     ' There is one slab row per tax code from the tax master. Taxable, CGST, SGST
                     ' and total tax are summed with Compute over the detail rows for that code.
-                    For i As Integer = 0 To TxPy.Rows.Count - 1
-                        taxid = TxPy.Rows(i)("Tx_Code")
+                    For i As Integer = 0 To taxMaster.Rows.Count - 1
+                        taxid = taxMaster.Rows(i)("Tx_Code")
                         Dim dgtaxid() As DataRow = dt_taxdt.Select("Tx_Code='" + taxid + "'")
                         sTaxDetails.AppendLine("      <tr  style='" + tblTax.ItemRowStyle + "'>")
                         For Each rcPrintField As PrintField In tblTax.Fields
